@@ -94,7 +94,10 @@ Public Class ShotSelector
             MkDir(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ScreenOCR")
         End If
 
-        BigBmp.Save(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ScreenOCR\image.tif", ImageFormat.Tiff)
+        ' Saved through a stream: under Mono, libgdiplus takes a path's backslashes literally.
+        Using ImageFile As New IO.FileStream(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ScreenOCR\image.tif", IO.FileMode.Create)
+            BigBmp.Save(ImageFile, ImageFormat.Tiff)
+        End Using
 
 
         ProgressBar1.Value = 25
