@@ -14,15 +14,17 @@ Public Class ScreenOCRTests
         P.WaitForExit()
     End Function
 
-    ' Waits for the visible window with this name to show, or to go; gives its geometry, "" if none.
-    Private Function Geometry(ByVal Name As String, Optional ByVal Gone As Boolean = False) As String
-        Dim Found As String = ""
+    ' Runs the command until it prints something, or with Gone until it prints nothing; gives its last output.
+    Private Function WaitFor(ByVal Command As String, Optional ByVal Gone As Boolean = False) As String
         For Tries As Integer = 1 To 40
-            Found = Run("xdotool search --onlyvisible --name ^" & Name & "$ getwindowgeometry --shell")
-            If (Found = "") = Gone Then Exit For
+            WaitFor = Run(Command)
+            If (WaitFor = "") = Gone Then Exit For
             Threading.Thread.Sleep(250)
         Next
-        Return Found
+    End Function
+
+    Private Function Visible(ByVal Name As String) As String
+        Return "xdotool search --onlyvisible --name ^" & Name & "$"
     End Function
 
     Private Sub Start(Optional ByVal TessData As String = Nothing)
@@ -31,12 +33,14 @@ Public Class ScreenOCRTests
         Info.EnvironmentVariables("MONO_IOMAP") = "all"
         If TessData IsNot Nothing Then Info.EnvironmentVariables("TESSDATA_PREFIX") = TessData
         App = Process.Start(Info)
-        Assert.NotEqual("", Geometry("Capture"))
+        Assert.NotEqual("", WaitFor(Visible("Capture")))
     End Sub
 
     Private Sub Capture()
-        Run("xdotool search --onlyvisible --name ^Capture$ mousemove --window %1 20 10 click 1")
-        Assert.Contains("X=0" & vbLf & "Y=0" & vbLf & "WIDTH=" & Screen.PrimaryScreen.Bounds.Width & vbLf & "HEIGHT=" & Screen.PrimaryScreen.Bounds.Height, Geometry("ShotSelector"))
+        Run(Visible("Capture") & " mousemove --window %1 20 10 click 1")
+        Assert.Contains("X=0" & vbLf & "Y=0" & vbLf & "WIDTH=" & Screen.PrimaryScreen.Bounds.Width & vbLf & "HEIGHT=" & Screen.PrimaryScreen.Bounds.Height, WaitFor(Visible("ShotSelector") & " getwindowgeometry --shell"))
+        ' Keys reach the overlay once the window manager has given it the focus.
+        WaitFor("xdotool getactivewindow getwindowname | grep -x ShotSelector")
     End Sub
 
     Private Sub Drag(ByVal Area As Rectangle)
@@ -66,12 +70,13 @@ Public Class ScreenOCRTests
         If Not App.HasExited Then App.Kill()
         App.WaitForExit()
         If Page IsNot Nothing Then Page.Dispose()
+        Application.DoEvents()
     End Sub
 
     <Fact>
     Public Sub StartShowsTheMainWindowWithItsCaptureButton()
         Start()
-        Assert.NotEqual("", Geometry("ScreenOCR"))
+        Assert.NotEqual("", WaitFor(Visible("ScreenOCR")))
     End Sub
 
     <Fact>
@@ -87,7 +92,7 @@ Public Class ScreenOCRTests
         Start()
         Capture()
         Run("xdotool key Escape")
-        Assert.Equal("", Geometry("ShotSelector", True))
+        Assert.Equal("", WaitFor(Visible("ShotSelector"), True))
     End Sub
 
     <Fact>
@@ -99,27 +104,30 @@ Public Class ScreenOCRTests
         Dim Outline As Color = Shot(New Rectangle(Area.Left + 100, Area.Top - 1, 1, 1)).GetPixel(0, 0)
         Run("xdotool mouseup 1")
         Assert.Equal(Color.Black.ToArgb(), Outline.ToArgb())
-        Assert.Equal("", Geometry("ShotSelector", True))
+        Assert.Equal("", WaitFor(Visible("ShotSelector"), True))
         Assert.Equal("Café don't panic", Run("xclip -o -selection clipboard"))
     End Sub
 
     <Fact>
     Public Sub FailingEngineShowsTheMessageAndKeepsTheClipboard()
         Run("printf kept | xclip -selection clipboard >/dev/null")
-        Dim Area As Rectangle = ShowText("Hello")
         Dim Empty As String = IO.Path.Combine(IO.Path.GetTempPath(), "ScreenOCR-no-tessdata")
         IO.Directory.CreateDirectory(Empty)
         Start(Empty)
         Capture()
-        Drag(Area)
+        Drag(New Rectangle(300, 300, 300, 100))
         Run("xdotool mouseup 1")
-        Assert.NotEqual("", Geometry("OK"))
-        ' The message, read off the screen enlarged twice as the program itself does.
+        ' The message, read off the screen enlarged twice as the program itself does, once it shows.
         Dim Bounds As Rectangle = Screen.PrimaryScreen.Bounds
         Dim Big As New Bitmap(Bounds.Width * 2, Bounds.Height * 2)
-        Graphics.FromImage(Big).DrawImage(Shot(Bounds), 0, 0, Big.Width, Big.Height)
-        Big.Save(IO.Path.Combine(Empty, "screen.png"))
-        Assert.Contains("Unable to convert text - Tesseract OCR engine is not working", Run("tesseract " & Empty & "/screen.png stdout"))
+        Dim Message As String = ""
+        For Tries As Integer = 1 To 10
+            Graphics.FromImage(Big).DrawImage(Shot(Bounds), 0, 0, Big.Width, Big.Height)
+            Big.Save(IO.Path.Combine(Empty, "screen.png"))
+            Message = Run("tesseract " & Empty & "/screen.png stdout")
+            If Message.Contains("Unable to convert text") Then Exit For
+        Next
+        Assert.Contains("Unable to convert text - Tesseract OCR engine is not working", Message)
         Assert.Equal("kept", Run("xclip -o -selection clipboard"))
     End Sub
 
