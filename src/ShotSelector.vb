@@ -44,8 +44,9 @@ Public Class ShotSelector
             If X1 > e.X Then X1 = e.X
             Y1 = StartY
             If Y1 > e.Y Then Y1 = e.Y
-            RWidth = Math.Abs(e.X - StartX)
-            RHeight = Math.Abs(e.Y - StartY)
+            ' At least one pixel each way, as on the press, so a straight line still makes a bitmap.
+            RWidth = Math.Max(Math.Abs(e.X - StartX), 1)
+            RHeight = Math.Max(Math.Abs(e.Y - StartY), 1)
 
             ' Offset by one so the outline sits just outside the selected pixels.
             Dim Rect As Rectangle = New Rectangle(X1 - 1, Y1 - 1, RWidth + 1, RHeight + 1)
@@ -134,7 +135,8 @@ Public Class ShotSelector
             RetText = Replace(RetText, "â€", """")     'final quote
             RetText = Replace(RetText, "Ã©", "é")      'e acute
 
-            Clipboard.SetText(RetText)
+            ' The engine writes an empty file when it finds no text, and the clipboard takes no empty text.
+            If RetText <> "" Then Clipboard.SetText(RetText)
 
             ProgressBar1.Value = 100
             Application.DoEvents()

@@ -109,6 +109,22 @@ Public Class ScreenOCRTests
     End Sub
 
     <Fact>
+    Public Sub SelectingNoTextOrAStraightLineKeepsTheClipboardAndTheProgram()
+        Dim Area As Rectangle = ShowText("")
+        Run("printf kept | xclip -selection clipboard >/dev/null")
+        Start()
+        For Each Selection As Rectangle In {Area, New Rectangle(Area.Left, Area.Top, 0, Area.Height)}
+            Capture()
+            Drag(Selection)
+            Run("xdotool mouseup 1")
+            Assert.Equal("", WaitFor(Visible("ShotSelector"), True))
+        Next
+        ' Still running: the overlay comes up again.
+        Capture()
+        Assert.Equal("kept", Run("xclip -o -selection clipboard"))
+    End Sub
+
+    <Fact>
     Public Sub FailingEngineShowsTheMessageAndKeepsTheClipboard()
         Run("printf kept | xclip -selection clipboard >/dev/null")
         Dim Empty As String = IO.Path.Combine(IO.Path.GetTempPath(), "ScreenOCR-no-tessdata")
