@@ -27,6 +27,7 @@ Public Class ShotSelector
         Y1 = StartY
         RHeight = 1
         MouseActive = True
+        If GraphicsLayer IsNot Nothing Then GraphicsLayer.Dispose()
         GraphicsLayer = pictureBox1.CreateGraphics
      End Sub
 
@@ -84,6 +85,7 @@ Public Class ShotSelector
         objGraphics = Graphics.FromImage(BigBmp)
         objGraphics.DrawImage(SmallBmp, 0, 0, RWidth * Scaling, RHeight * Scaling)
         objGraphics.Dispose()
+        SmallBmp.Dispose()
 
         ProgressBar1.Value = 10
         StatusPanel.Visible = True
@@ -99,6 +101,7 @@ Public Class ShotSelector
         Using ImageFile As New IO.FileStream(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ScreenOCR\image.tif", IO.FileMode.Create)
             BigBmp.Save(ImageFile, ImageFormat.Tiff)
         End Using
+        BigBmp.Dispose()
 
 
         ProgressBar1.Value = 25
