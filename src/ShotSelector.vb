@@ -133,9 +133,8 @@ Public Class ShotSelector
 
             RetText = Replace(RetText, Chr(226) & Chr(128) & Chr(153), "'")      'smart quote
             RetText = Replace(RetText, "â€œ", """")     'open quote
-            ' Must run after the two replacements above, because "â€" is the start of both longer
-            ' sequences and would otherwise leave stray characters behind.
-            RetText = Replace(RetText, "â€", """")     'final quote
+            ' The closing quote's last byte has no character in the ANSI code page and arrives as Chr(157).
+            RetText = Replace(RetText, "â€" & Chr(157), """")     'final quote
             RetText = Replace(RetText, "Ã©", "é")      'e acute
 
             ' The engine writes an empty file when it finds no text, and the clipboard takes no empty text.

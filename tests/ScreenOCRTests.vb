@@ -97,7 +97,7 @@ Public Class ScreenOCRTests
 
     <Fact>
     Public Sub SelectingTextPutsItOnTheClipboard()
-        Dim Area As Rectangle = ShowText("Café don’t panic")
+        Dim Area As Rectangle = ShowText("Café don’t " & ChrW(8220) & "panic" & ChrW(8221))
         Start()
         Capture()
         Drag(Area)
@@ -105,7 +105,7 @@ Public Class ScreenOCRTests
         Run("xdotool mouseup 1")
         Assert.Equal(Color.Black.ToArgb(), Outline.ToArgb())
         Assert.Equal("", WaitFor(Visible("ShotSelector"), True))
-        Assert.Equal("Café don't panic", Run("xclip -o -selection clipboard"))
+        Assert.Equal("Café don't ""panic""", Run("xclip -o -selection clipboard"))
     End Sub
 
     <Fact>
