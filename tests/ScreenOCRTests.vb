@@ -141,7 +141,7 @@ Public Class ScreenOCRTests
             Graphics.FromImage(Big).DrawImage(Shot(Bounds), 0, 0, Big.Width, Big.Height)
             Big.Save(IO.Path.Combine(Empty, "screen.png"))
             Message = Run("tesseract " & Empty & "/screen.png stdout")
-            If Message.Contains("Unable to convert text") Then Exit For
+            If Message.Contains("Unable to convert text - Tesseract OCR engine is not working") Then Exit For
         Next
         Assert.Contains("Unable to convert text - Tesseract OCR engine is not working", Message)
         Assert.Equal("kept", Run("xclip -o -selection clipboard"))
