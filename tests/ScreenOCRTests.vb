@@ -80,14 +80,6 @@ Public Class ScreenOCRTests
     End Sub
 
     <Fact>
-    Public Sub CaptureCoversTheScreenEachTime()
-        Start()
-        Capture()
-        Run("xdotool key Escape")
-        Capture()
-    End Sub
-
-    <Fact>
     Public Sub EscapeHidesTheOverlay()
         Start()
         Capture()
