@@ -125,6 +125,9 @@ Public Class ScreenOCRTests
         Capture()
         Drag(New Rectangle(300, 300, 300, 100))
         Run("xdotool mouseup 1")
+        ' Mono at times stacks the message under the topmost overlay: once its OK button is up, the overlay goes out of the way.
+        WaitFor(Visible("OK"))
+        Run(Visible("ShotSelector") & " windowminimize")
         ' The message, read off the screen enlarged twice as the program itself does, once it shows.
         Dim Bounds As Rectangle = Screen.PrimaryScreen.Bounds
         Dim Big As New Bitmap(Bounds.Width * 2, Bounds.Height * 2)
