@@ -87,7 +87,7 @@ Public Class ShotSelector
         objGraphics.Dispose()
         SmallBmp.Dispose()
 
-        ProgressBar1.Value = 10
+        progressBar1.Value = 10
         StatusPanel.Visible = True
 
         ' Lets the status panel paint before the blocking work.
@@ -104,18 +104,18 @@ Public Class ShotSelector
         BigBmp.Dispose()
 
 
-        ProgressBar1.Value = 25
+        progressBar1.Value = 25
         Application.DoEvents()
 
         ' Waits for the engine to exit; Tesseract appends ".txt" to the output name.
         Shell(Application.StartupPath + "\Tesseract.exe """ & Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ScreenOCR\image.tif"" """ & Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ScreenOCR\output""", AppWinStyle.Hide, True)
 
-        ProgressBar1.Value = 80
+        progressBar1.Value = 80
         Application.DoEvents()
 
         Kill(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ScreenOCR\image.tif")
 
-        ProgressBar1.Value = 90
+        progressBar1.Value = 90
         Application.DoEvents()
 
         If Dir$(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\ScreenOCR\output.txt") = "" Then
@@ -140,7 +140,7 @@ Public Class ShotSelector
             ' The engine writes an empty file when it finds no text, and the clipboard takes no empty text.
             If RetText <> "" Then Clipboard.SetText(RetText)
 
-            ProgressBar1.Value = 100
+            progressBar1.Value = 100
             Application.DoEvents()
         End If
 
